@@ -535,6 +535,7 @@ Catch_Error:
         Else
             LogOut(String.Format("The {0} file is already open by Excel.", xlaFileName))
             xlaFileName = objWorkBookAlreadyOpen.FullName()
+            xlaFilePath = xlaFileName
             LogOut(String.Format("xlaFileName changed to: {0} (the part of already open file).", xlaFileName))
         End If
 

@@ -66,16 +66,20 @@ Public Class Module1Tests
         Assert.Equal(0, _objExcelApp.Workbooks.Count)
     End Sub
 
-    <Fact>
-    Public Sub CallExcelMacro_AddInPresent_RunsAddInMacroAndClosesAddIn()
+    <Theory>
+    <InlineData(False)>
+    <InlineData(True)>
+    Public Sub CallExcelMacro_AddIn_RunsAddInMacroWithXmlResultTemplateAndClosesIt(ByVal bOpenFromElsewhere As Boolean)
         Dim sDir As String = NewFolder()
         Dim sTemplate As String = Path.Combine(sDir, "template.xlsx")
         Dim sAddIn As String = Path.Combine(sDir, "IxraRix_ToolSheet.xla")
         File.WriteAllText(sTemplate, "")
         File.WriteAllText(sAddIn, "")
+        ' An add-in of that name already open in Excel is used in place of the given path.
+        Dim sGivenAddIn As String = If(bOpenFromElsewhere, Path.Combine(sDir, "missing", "IxraRix_ToolSheet.xla"), sAddIn)
         Dim sOutput As String = ""
 
-        Assert.True(CallExcelMacro({sTemplate, "d.xml", "result.xlsx", sAddIn}, sOutput))
+        Assert.True(CallExcelMacro({sTemplate, "d.xml", "result.xlsx", sGivenAddIn}, sOutput, If(bOpenFromElsewhere, {sAddIn}, {})))
         Assert.Equal("Run '" & sAddIn & "'!ModuleMain.CreateFinalToolSheet_external in " & sAddIn & " (d.xml, result.xlsx, " & sTemplate & ")", sOutput.Trim())
         Assert.Equal(0, _objExcelApp.Workbooks.Count)
     End Sub
@@ -91,12 +95,16 @@ Public Class Module1Tests
     ''' <summary>
     ''' Calls the Private CallExcelMacro with three arguments on a new Excel, as Main does, and returns
     ''' what the macro runs wrote; a message box titled RunExcelMacroTest is answered with OK.
+    ''' sOpenWorkbooks are open in Excel beforehand.
     ''' </summary>
-    Private Function CallExcelMacro(ByVal sDir As String(), ByRef sOutput As String) As Boolean
+    Private Function CallExcelMacro(ByVal sDir As String(), ByRef sOutput As String, ParamArray sOpenWorkbooks() As String) As Boolean
         Dim method As MethodInfo = GetType(RunExcelMacro.Module1).GetMethod("CallExcelMacro", BindingFlags.NonPublic Or BindingFlags.Static)
         Dim writer As New StringWriter()
         Dim oldOut As TextWriter = Console.Out
         _objExcelApp = New Excel.Application()
+        For Each sWorkbook As String In sOpenWorkbooks
+            _objExcelApp.Workbooks.Open(sWorkbook)
+        Next
         Console.SetOut(writer)
         Try
             Using closer As New WindowCloser("^RunExcelMacroTest$")
