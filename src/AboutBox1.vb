@@ -129,6 +129,7 @@ Public NotInheritable Class AboutBox1
                 LogOut("myDialog.ShowDialog()")
 
                 myDialog.ShowDialog()
+                myDialog.Dispose()
 
             End If
         Else ' If Excel is not installed

@@ -245,28 +245,16 @@ Module Module1
                     System.Threading.Thread.CurrentThread.CurrentCulture = New CultureInfo("en-US")
 
                     ' xls_Template_filename
-                    If InStr(sArgsList.Item(0), "'") > 0 Then
-                        sDir.Add("""" + sArgsList.Item(0) + """")
-                    Else
-                        sDir.Add(sArgsList.Item(0))
-                    End If
+                    sDir.Add(sArgsList.Item(0))
                     LogOut(String.Format("{0}={1}", "xls_Template_filename", sDir(sDir.Count - 1)))
 
                     ' d_xml_filename
-                    If InStr(sArgsList.Item(1), "'") > 0 Then
-                        sDir.Add("""" + sArgsList.Item(1) + """")
-                    Else
-                        sDir.Add(sArgsList.Item(1))
-                    End If
+                    sDir.Add(sArgsList.Item(1))
                     LogOut(String.Format("{0}={1}", "d_xml_filename", sDir(sDir.Count - 1)))
 
                     ' xls_Result_filename
                     If sArgsList.Count >= 3 Then
-                        If InStr(sArgsList.Item(2), "'") > 0 Then
-                            sDir.Add("""" + sArgsList.Item(2) + """")
-                        Else
-                            sDir.Add(sArgsList.Item(2))
-                        End If
+                        sDir.Add(sArgsList.Item(2))
                         LogOut(String.Format("{0}={1}", "xls_Result_filename", sDir(sDir.Count - 1)))
                     Else
                         ' sDir always ends up with four entries (template, xml, result, add-in).
@@ -277,11 +265,7 @@ Module Module1
 
                     ' xla_Generator_filename
                     If sArgsList.Count >= 4 Then
-                        If InStr(sArgsList.Item(3), "'") > 0 Then
-                            sDir.Add("""" + sArgsList.Item(3) + """")
-                        Else
-                            sDir.Add(sArgsList.Item(3))
-                        End If
+                        sDir.Add(sArgsList.Item(3))
                         LogOut(String.Format("{0}={1}", "xla_filename", sDir(sDir.Count - 1)))
                     Else
                         ' Try to find XLA in the same folder as given XLSX template 

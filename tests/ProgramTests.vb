@@ -33,7 +33,7 @@ Public Class ProgramTests
 
         RunExe(sDir, "template.xlsx ""\""d.xml\"""" ""it's result.xlsx""")
 
-        Assert.Equal({sDir & "\template.xlsx", sDir & "\d.xml", """" & sDir & "\it's result.xlsx""", Path.Combine(sDir, "Files\IxraRix_ToolSheet.xla")},
+        Assert.Equal({sDir & "\template.xlsx", sDir & "\d.xml", sDir & "\it's result.xlsx", Path.Combine(sDir, "Files\IxraRix_ToolSheet.xla")},
                      File.ReadAllLines(HandOffFile(sDir)))
     End Sub
 
