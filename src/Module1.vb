@@ -63,14 +63,14 @@ Module Module1
         Dim sArgsList As New List(Of String)
         Dim iniFileName As String
         Dim xlsFileName As String
-        Dim xls_ResultFileName As String
-        Dim sVisualBasicCode As String
+        Dim txtFileName As String
+        Dim sMessage As String
 
         Dim CurrentProcessName As String = System.Diagnostics.Process.GetCurrentProcess().MainModule.ModuleName
 
         iniFileName = _fileName + ".ini"
         xlsFileName = _fileName + ".xlsm"
-        xls_ResultFileName = _fileName + ".txt"
+        txtFileName = _fileName + ".txt"
 
         Dim bShowApp As Boolean = False
         Dim bSkipExcelAppUsing As Boolean = False
@@ -164,8 +164,8 @@ Module Module1
             mySplashScreen.Close()
             ' No Excel is not fatal here. Arguments are still read, and the run stops at the
             ' missing-Excel check below unless the hand-off fallback is enabled.
-            sVisualBasicCode = String.Format("It seems like Excel is not instaled on this PC")
-            MsgBox(sVisualBasicCode, MsgBoxStyle.Information, _sTitleShort)
+            sMessage = String.Format("It seems like Excel is not instaled on this PC")
+            MsgBox(sMessage, MsgBoxStyle.Information, _sTitleShort)
         End If
 
 
@@ -183,15 +183,15 @@ Module Module1
                 sArgsList.Add(ReadFromINI(iniFileName, "xla_Generator_filename"))
             Else
                 LogOut("(iniFileName) doesn't exist")
-                sVisualBasicCode = String.Format("{0}{0}" &
+                sMessage = String.Format("{0}{0}" &
                     "Two parameters are obligatory (the third one is optional) to make this {1}.exe possible to run Excel macro:{0}" &
                     """*.xls_TemplateFullFileName"" ""d.xml_FullFileName"" (""*.xls_ResultFullFileName""){0}" &
                     "(quotation marks must be used){0}{0}" &
                     "To start logging processes of this application, please create an empty text file named {1}.log and place it into the same folder as this {1}.exe file. " &
                     "Then you can try to run this {1}.exe again and check the {1}.log content.", vbNewLine, _fileName)
-                LogOut(sVisualBasicCode)
+                LogOut(sMessage)
                 mySplashScreen.Close()
-                Dim myDialog As New AboutBox1(_appVersion, sVisualBasicCode)
+                Dim myDialog As New AboutBox1(_appVersion, sMessage)
                 myDialog.ShowDialog()
                 GoTo EndApp
             End If
@@ -230,12 +230,12 @@ Module Module1
                 Next
 
                 If sArgsList.Count < 2 Then
-                    sVisualBasicCode = String.Format("These three parameters must be used with this {2}.exe to run Excel macro: {0}" &
+                    sMessage = String.Format("These three parameters must be used with this {2}.exe to run Excel macro: {0}" &
                     "%ToolSheetTemplateFullPath% %d.xml_FileFullPath% %FinallDocumentFullPath%{0}{0}" &
                     "But you have defined: {1}", vbNewLine, Microsoft.VisualBasic.Command(), _fileName)
-                    LogOut(sVisualBasicCode)
+                    LogOut(sMessage)
                     mySplashScreen.Close()
-                    MsgBox(sVisualBasicCode, MsgBoxStyle.Exclamation, _sTitleShort)
+                    MsgBox(sMessage, MsgBoxStyle.Exclamation, _sTitleShort)
                 Else
                     ' Make sure the used culture uses the same settings for Decimal Separator etc
                     ' otherwise values like 192,2 will be read as 1922 etc.
@@ -287,9 +287,9 @@ Module Module1
 
                         ' Try to find last XLA version in C:\
                         If xlaPath = "" Then
-                            Dim xlaPath2xcFile As String = "C:\XLA__LastVersionForTesting.txt"
-                            If File.Exists(xlaPath2xcFile) Then
-                                xlaPath = File.ReadAllText(xlaPath2xcFile)
+                            Dim xlaPathFile As String = "C:\XLA__LastVersionForTesting.txt"
+                            If File.Exists(xlaPathFile) Then
+                                xlaPath = File.ReadAllText(xlaPathFile)
                                 If Not File.Exists(xlaPath) Then
                                     xlaPath = ""
                                 End If
@@ -357,13 +357,13 @@ Module Module1
                             '  2. Make the File to open as soon as finished. Here will be appropriate macro defined to be run by hitting any hotkey
                             '  3. The File will run the Macro from the hotkey
                             '  4. The File will close itself and delete the previously created .txt file next to him, so that it is prepared for the next run.
-                            xls_ResultFileName = Path.Combine(_sIxraRixPublicDir, xls_ResultFileName)
-                            If File.Exists(xls_ResultFileName) Then
-                                LogOut(String.Format("(workaround) Deleting existing old file {0}", xls_ResultFileName))
-                                Kill(xls_ResultFileName)
+                            txtFileName = Path.Combine(_sIxraRixPublicDir, txtFileName)
+                            If File.Exists(txtFileName) Then
+                                LogOut(String.Format("(workaround) Deleting existing old file {0}", txtFileName))
+                                Kill(txtFileName)
                             End If
-                            LogOut(String.Format("(workaround) Writing new file {0}", xls_ResultFileName))
-                            FileOpen(2, xls_ResultFileName, OpenMode.Output)
+                            LogOut(String.Format("(workaround) Writing new file {0}", txtFileName))
+                            FileOpen(2, txtFileName, OpenMode.Output)
                             ' Exactly four lines are always written (template, xml, result,
                             ' add-in), blank where a value is missing. This keeps the line
                             ' positions fixed for the reader.
@@ -458,10 +458,10 @@ Catch_Error:
                 LogOut(String.Format("Trying open Excel workbook: {0}", sFileName))
                 Return _objExcelApp.Workbooks.Open(sFileName)
             Else
-                Dim sVisualBasicCode As String = String.Format("Given file {0} doesn't exist", sFileName)
-                LogOut(sVisualBasicCode)
-                LogOut(sVisualBasicCode)
-                If MsgBox(sVisualBasicCode, MsgBoxStyle.Exclamation, sTitle) Then
+                Dim sMessage As String = String.Format("Given file {0} doesn't exist", sFileName)
+                LogOut(sMessage)
+                LogOut(sMessage)
+                If MsgBox(sMessage, MsgBoxStyle.Exclamation, sTitle) Then
                 End If
                 Return Nothing
             End If
@@ -481,7 +481,7 @@ Catch_Error:
                                     ByRef sDir As List(Of String),
                                     ByVal sTitleShort As String,
                                     ByRef splashScreen As SplashScreen1) As Boolean
-        Dim sVisualBasicCode As String = ""
+        Dim sMacro As String = ""
         Dim objWorkBook As Excel.Workbook = Nothing
         Dim bFailed As Boolean = False
 
@@ -548,12 +548,12 @@ Catch_Error:
                     bFailed = False
                     Try
                         splashScreen.Close()
-                        sVisualBasicCode = "'" + xlaFilePath + "'!ModuleMain.CreateFinalToolSheet_external"
-                        LogOut(String.Format("objExcelApp.Run(""" + sVisualBasicCode + """, {0}, {1}, {2})", d_xml_FilePath, finallDocFilePath, toolSheetTemplateFilePath))
+                        sMacro = "'" + xlaFilePath + "'!ModuleMain.CreateFinalToolSheet_external"
+                        LogOut(String.Format("objExcelApp.Run(""" + sMacro + """, {0}, {1}, {2})", d_xml_FilePath, finallDocFilePath, toolSheetTemplateFilePath))
                         ' This style passes xml, result and template, in that order, to the macro
                         ' in the add-in addressed by its full path. On success the add-in is
                         ' closed and Excel is shown again before returning True.
-                        _objExcelApp.Run(sVisualBasicCode, d_xml_FilePath, finallDocFilePath, toolSheetTemplateFilePath)
+                        _objExcelApp.Run(sMacro, d_xml_FilePath, finallDocFilePath, toolSheetTemplateFilePath)
                     Catch ex As Exception
                         _objExcelApp.DisplayAlerts = True
                         _objExcelApp.Visible = True
@@ -590,11 +590,11 @@ Catch_Error:
                     LogOut("Trying another new way (used since 2020_04_24)...")
                     ' The macro is addressed through the template file name, so it needs the
                     ' template workbook opened below.
-                    sVisualBasicCode = "'" + System.IO.Path.GetFileName(toolSheetTemplateFilePath) + "'!IxraRix_TS_TestTab.CreateFinalToolSheet_external"
+                    sMacro = "'" + System.IO.Path.GetFileName(toolSheetTemplateFilePath) + "'!IxraRix_TS_TestTab.CreateFinalToolSheet_external"
 
                 Case Else
                     LogOut("Trying a old way...")
-                    sVisualBasicCode = "ThisWorkbook.CreateFinalToolSheet_external"
+                    sMacro = "ThisWorkbook.CreateFinalToolSheet_external"
 
             End Select
             ' The template workbook is opened only once and reused by the second and third styles.
@@ -624,9 +624,9 @@ Catch_Error:
                 Select Case iArgsListCount
                     Case 3
                         Try
-                            LogOut(String.Format("objExcelApp.Run(""" + sVisualBasicCode + """, {0}, {1})", d_xml_FilePath, finallDocFilePath))
+                            LogOut(String.Format("objExcelApp.Run(""" + sMacro + """, {0}, {1})", d_xml_FilePath, finallDocFilePath))
                             splashScreen.Close()
-                            _objExcelApp.Run(sVisualBasicCode, d_xml_FilePath, finallDocFilePath)
+                            _objExcelApp.Run(sMacro, d_xml_FilePath, finallDocFilePath)
                             Exit For
                         Catch ex As Exception
                             LogError(ex)
@@ -635,16 +635,16 @@ Catch_Error:
 
                     Case 4
                         Try
-                            LogOut(String.Format("objExcelApp.Run(""" + sVisualBasicCode + """, {0}, {1}, {2})", d_xml_FilePath, finallDocFilePath, xlaFilePath))
+                            LogOut(String.Format("objExcelApp.Run(""" + sMacro + """, {0}, {1}, {2})", d_xml_FilePath, finallDocFilePath, xlaFilePath))
                             splashScreen.Close()
-                            _objExcelApp.Run(sVisualBasicCode, d_xml_FilePath, finallDocFilePath, xlaFilePath)
+                            _objExcelApp.Run(sMacro, d_xml_FilePath, finallDocFilePath, xlaFilePath)
                             Exit For
                         Catch ex As Exception
                             LogError(ex)
                             Try
-                                LogOut(String.Format("objExcelApp.Run(""" + sVisualBasicCode + """, {0}, {1})", d_xml_FilePath, finallDocFilePath))
+                                LogOut(String.Format("objExcelApp.Run(""" + sMacro + """, {0}, {1})", d_xml_FilePath, finallDocFilePath))
                                 splashScreen.Close()
-                                _objExcelApp.Run(sVisualBasicCode, d_xml_FilePath, finallDocFilePath)
+                                _objExcelApp.Run(sMacro, d_xml_FilePath, finallDocFilePath)
                                 Exit For
                             Catch ex2 As Exception
                                 LogError(ex2)
@@ -654,9 +654,9 @@ Catch_Error:
 
                     Case Else
                         Try
-                            LogOut(String.Format("objExcelApp.Run(""" + sVisualBasicCode + """, {0})", d_xml_FilePath))
+                            LogOut(String.Format("objExcelApp.Run(""" + sMacro + """, {0})", d_xml_FilePath))
                             splashScreen.Close()
-                            _objExcelApp.Run(sVisualBasicCode, d_xml_FilePath)
+                            _objExcelApp.Run(sMacro, d_xml_FilePath)
                             Exit For
                         Catch ex As Exception
                             LogError(ex)
