@@ -59,12 +59,12 @@ Public NotInheritable Class AboutBox1
             ' Declare
             Dim is_ExcelApp_new As Boolean
             Dim frmSplash As SplashScreen1 = Nothing
-            Dim fShowSplashScrn As Boolean = False
+            Dim fSkipMessage As Boolean = False
             Dim sExcelVer As String = ""
             Dim fShowFailure As Boolean = False
 
             ' Check whether there is an instace of Excel already running and if so, attach to it
-            _objExcelApp = GetExcelAppObject(_sTitle, is_ExcelApp_new, frmSplash, fShowSplashScrn)
+            _objExcelApp = GetExcelAppObject(_sTitle, is_ExcelApp_new, frmSplash, fSkipMessage)
 
             'If $GetExcelAppObject() failed ...
             If _objExcelApp Is Nothing Then
@@ -104,11 +104,11 @@ Public NotInheritable Class AboutBox1
 
                     'Write log
                     'It seems like we are working with COM interop. Fine and good.
-                    Dim sFailedMsg As String = String.Format("Successfully detected Microsoft Excel {0}", sExcelVer)
-                    LogOut(sFailedMsg)
+                    Dim sSuccessMsg As String = String.Format("Successfully detected Microsoft Excel {0}", sExcelVer)
+                    LogOut(sSuccessMsg)
 
                     'Notify the user
-                    MsgBox(sFailedMsg, MsgBoxStyle.Information, _sTitleShort)
+                    MsgBox(sSuccessMsg, MsgBoxStyle.Information, _sTitleShort)
 
                 End If
 
