@@ -66,11 +66,11 @@ Public NotInheritable Class AboutBox1
             ' Check whether there is an instace of Excel already running and if so, attach to it
             _objExcelApp = GetExcelAppObject(_sTitle, is_ExcelApp_new, frmSplash, fSkipMessage)
 
-            'If $GetExcelAppObject() failed ...
+            'If GetExcelAppObject() failed ...
             If _objExcelApp Is Nothing Then
 
                 'Write log
-                Dim sFailedMsg As String = String.Format("Attempt to get ExcelAppObject failed.")
+                Dim sFailedMsg As String = "Attempt to get ExcelAppObject failed."
                 ' Logged before the modal message box, so the entry is written while the box waits
                 ' for the user.
                 LogOut(sFailedMsg)
@@ -83,7 +83,7 @@ Public NotInheritable Class AboutBox1
             Else
 
                 'Write log
-                LogOut(String.Format("Not NULL _objExcelApp. Need to get Excel's version."))
+                LogOut("Not NULL _objExcelApp. Need to get Excel's version.")
 
                 'Get Excel version
                 sExcelVer = GetExcelVersion(_objExcelApp)
@@ -92,7 +92,7 @@ Public NotInheritable Class AboutBox1
                 If sExcelVer = "" Then
 
                     'Write log
-                    Dim sFailedMsg As String = String.Format("Excel object has been created, but attempt to get Excel's version info failed.")
+                    Dim sFailedMsg As String = "Excel object has been created, but attempt to get Excel's version info failed."
                     LogOut(sFailedMsg)
 
                     MsgBox(sFailedMsg, MsgBoxStyle.Exclamation, _sTitleShort)
@@ -134,7 +134,7 @@ Public NotInheritable Class AboutBox1
             End If
         Else ' If Excel is not installed
             'Notify the user
-            MsgBox(String.Format("It seems like Excel is not instaled on this PC."), MsgBoxStyle.Exclamation _
+            MsgBox("It seems like Excel is not instaled on this PC.", MsgBoxStyle.Exclamation _
                        , _sTitleShort)
         End If
 

@@ -66,8 +66,6 @@ Module Module1
         Dim txtFileName As String
         Dim sMessage As String
 
-        Dim CurrentProcessName As String = System.Diagnostics.Process.GetCurrentProcess().MainModule.ModuleName
-
         iniFileName = _fileName + ".ini"
         xlsFileName = _fileName + ".xlsm"
         txtFileName = _fileName + ".txt"
@@ -102,7 +100,7 @@ Module Module1
         On Error GoTo Catch_Error
         LogOut("exeDirectory=" + _exeDirectory)
         LogOut("FileName=" + _fileName)
-        LogOut("CommandLineArgs=" + Microsoft.VisualBasic.Command().ToString())
+        LogOut("CommandLineArgs=" + Microsoft.VisualBasic.Command())
         LogOut("My.Application.CommandLineArgs.Count=" & My.Application.CommandLineArgs.Count.ToString)
         LogOut("Running with Admin access privileges: " & IsThisAppRunningAsAdmin.ToString)
 
@@ -164,7 +162,7 @@ Module Module1
             mySplashScreen.Close()
             ' No Excel is not fatal here. Arguments are still read, and the run stops at the
             ' missing-Excel check below unless the hand-off fallback is enabled.
-            sMessage = String.Format("It seems like Excel is not instaled on this PC")
+            sMessage = "It seems like Excel is not instaled on this PC"
             MsgBox(sMessage, MsgBoxStyle.Information, _sTitleShort)
         End If
 
@@ -302,13 +300,13 @@ Module Module1
                             ' version wins. Both folder names are tried for each version.
                             For versionNumber As Integer = 2050 To 2013 Step -1
                                 ' First try IxraRix name
-                                xlaPath = "c:\Program Files\IxraRix" + Trim(versionNumber.ToString()) + "\Ixrarix\_XmlDoc\Files\IxraRix_ToolSheet.xla"
+                                xlaPath = "c:\Program Files\IxraRix" + versionNumber.ToString() + "\Ixrarix\_XmlDoc\Files\IxraRix_ToolSheet.xla"
                                 If File.Exists(xlaPath) Then
                                     Exit For
                                 End If
 
                                 ' Then try InventorCAM name
-                                xlaPath = "c:\Program Files\InventorCAM" + Trim(versionNumber.ToString()) + "\Ixrarix\_XmlDoc\Files\IxraRix_ToolSheet.xla"
+                                xlaPath = "c:\Program Files\InventorCAM" + versionNumber.ToString() + "\Ixrarix\_XmlDoc\Files\IxraRix_ToolSheet.xla"
                                 If File.Exists(xlaPath) Then
                                     Exit For
                                 End If
@@ -755,7 +753,6 @@ Catch_Error:
     ''' </summary>
     Public Function CheckIfExcelInstalled() As Boolean
         Try
-            Dim excelType As Type = Type.GetTypeFromProgID("Excel.Application")
             Dim progID As String = "Excel.Application"
             Dim server As String = "localhost"
             Dim progType As Type = Type.GetTypeFromProgID(progID, server)
