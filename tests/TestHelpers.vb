@@ -42,7 +42,7 @@ Public NotInheritable Class WindowCloser
     End Sub
 End Class
 
-Public Module TestFolders
+Public Module TestHelpers
     ' Titles of the program's message boxes and of its About box.
     Public Const ProgramWindows As String = "^(About RunExcelMacro|RunExcelMacro - Ver.*)$"
 
